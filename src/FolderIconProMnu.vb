@@ -297,45 +297,7 @@ Public Class FolderIconProMnu
 
     Private Sub RemoveIcon(ByVal sender As Object, ByVal e As EventArgs)
         Dim _SelectedPath = SelectedItemPaths.First
-        Try
-            Try
-                If FileIO.FileSystem.FileExists(_SelectedPath & "\desktop.ini") Then
-                    ' A String passed to Split here becomes its first character, CR. So every line
-                    ' after the first starts with LF, and the Trim calls are what absorb it.
-                    Dim _lns() As String = FileIO.FileSystem.ReadAllText(_SelectedPath & "\desktop.ini").Split(vbNewLine)
-                    For X As Integer = 0 To _lns.Length - 1
-                        If _lns(X).Trim.StartsWith("IconResource=") Then
-                            Dim _IconKey As String = _lns(X).Replace("IconResource=", "")
-                            ' For "Icon{421-1500}.ico,0", element 0 is the file name and the part
-                            ' after the comma is the icon index.
-                            Dim _IconPath() As String = _IconKey.Split(",")
-                            ' Only icon files that resolve inside the selected folder are deleted.
-                            ' The trailing backslash stops "C:\Foo" from matching
-                            ' "C:\FooBar\a.ico". "Icon{1-2}.ico" is deleted, while "..\a.ico" or
-                            ' "C:\Windows\a.ico" is skipped.
-                            Dim _BaseFolder As String = Path.GetFullPath(_SelectedPath).TrimEnd("\"c) & "\"
-                            Dim _IconFull As String = Path.GetFullPath(_SelectedPath & "\" & _IconPath(0).Trim)
-                            If _IconFull.StartsWith(_BaseFolder, StringComparison.OrdinalIgnoreCase) Then
-                                FileIO.FileSystem.DeleteFile(_IconFull, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
-                            End If
-                        End If
-                    Next
-
-                End If
-            Catch ex As Exception
-
-            End Try
-        Finally
-            ' desktop.ini is deleted even when reading it or deleting the icon failed, so the
-            ' folder always loses its custom settings.
-            Try
-                If FileIO.FileSystem.FileExists(_SelectedPath & "\desktop.ini") Then
-                    FileIO.FileSystem.DeleteFile(_SelectedPath & "\desktop.ini", FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
-                End If
-            Catch ex As Exception
-
-            End Try
-        End Try
+        mduCodes.RemoveTheIcon(_SelectedPath)
 
         ' SHCNE_ASSOCCHANGED makes the shell redraw icons, so the removed icon disappears without
         ' a manual refresh.
