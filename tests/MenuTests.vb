@@ -23,6 +23,30 @@ Public Class MenuTests
         Return _Extension.MainMenu
     End Function
 
+    ' The commands that the action queues in Commands.txt.
+    Private Function Queued(ByVal _Action As Action) As String()
+        Dim _Commands As String = Path.Combine(_ExtDir, "Commands.txt")
+        Dim _Before As Integer = If(File.Exists(_Commands), File.ReadAllLines(_Commands).Length, 0)
+        _Action()
+        Return File.ReadAllLines(_Commands).Skip(_Before).ToArray
+    End Function
+
+    ' Clicks the item that _Pick finds once the menu is built, and returns the commands it queued.
+    Private Function Click(ByVal _Pick As Func(Of FolderIconProMnu, ToolStripItem)) As String
+        Dim _Extension As New FolderIconProMnu
+        MainMenu(_Extension)
+        Return Queued(Sub() _Pick(_Extension).PerformClick()).Single
+    End Function
+
+    ' Runs the click, answering the message that it shows as its user would.
+    Private Sub Answer(ByVal _Answer As DialogResult, ByVal _Click As Action)
+        Dim _Timer As New Timer With {.Interval = 100}
+        AddHandler _Timer.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(f) f.Text = "Contoso Folder Icon").ToList.ForEach(Sub(f) f.DialogResult = _Answer)
+        _Timer.Start()
+        _Click()
+        _Timer.Dispose()
+    End Sub
+
     <Fact>
     Public Sub OneFolderGivesOneItemAndTwoGiveNoMenu()
         Assert.Equal({"Open Contoso Folder Icon Pro"}, Texts(New FolderIconProMnu().ShowMenu({_Folder}).Items))
@@ -38,6 +62,44 @@ Public Class MenuTests
         File.WriteAllText(Path.Combine(_ExtDir, "Settings.ini"), "[Settings]" & vbCrLf & "Language=Persian (fa-IR)" & vbCrLf)
         _Menu = MainMenu()
         Assert.Equal({"ابزار فولدر آیکون", "تغییر سریع آیکون", "حذف آیکون سفارشی", "", "تغییر پس زمینه پوشه", "حذف تصویر پس زمینه", ""}, Texts(_Menu.DropDownItems))
+    End Sub
+
+    <Fact>
+    Public Sub OpenAsksAndOnlyYesStartsChangeIcon()
+        Answer(DialogResult.No, Sub() Call New FolderIconProMnu().ShowMenu({_Folder}).Items(0).PerformClick())
+        Assert.Empty(Process.GetProcessesByName("ChangeIcon"))
+        Answer(DialogResult.Yes, Sub() Call New FolderIconProMnu().ShowMenu({_Folder}).Items(0).PerformClick())
+        Process.GetProcessesByName("ChangeIcon").Single.Kill()
+    End Sub
+
+    <Fact>
+    Public Sub WhileChangeIconRunsTheItemQueuesCommand12WithThePosition()
+        Dim _App As Process = Process.Start(New ProcessStartInfo(Path.Combine(_ExtDir, "ChangeIcon.exe")) With {.UseShellExecute = False})
+        Try
+            Dim _Menu As ContextMenuStrip = New FolderIconProMnu().ShowMenu({_Folder})
+            Assert.Equal("Contoso Folder Icon Pro", _Menu.Items(0).Text)
+            Assert.Equal({_Folder & "|12|" & Control.MousePosition.X & ";" & Control.MousePosition.Y}, Queued(Sub() _Menu.Items(0).PerformClick()))
+        Finally
+            _App.Kill()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ToolItemsQueueTheirCodes()
+        Dim _Tools = Function(_Index As Integer) Click(Function(x) CType(x.MainMenu.DropDownItems(0), ToolStripMenuItem).DropDownItems(_Index))
+        Dim _Own = Function(_Index As Integer) Click(Function(x) x.SettingsMenu_03.DropDownItems(_Index))
+        Assert.Equal({"3", "4", "7", "5", "6"}.Select(Function(c) _Folder & "|" & c & "|0").Append(_ExtDir & "|11|0"), {0, 1, 2, 3, 4, 6}.Select(_Tools))
+        Assert.Equal({"3", "7", "4", "5", "6"}.Select(Function(c) _Folder & "|" & c & "|0").Append(_ExtDir & "|11|0"), {0, 1, 2, 3, 4, 6}.Select(_Own))
+        Assert.Equal({_Folder & "|8|0", _Folder & "|9|0"}, {1, 4}.Select(Function(i) Click(Function(x) x.MainMenu.DropDownItems(i))))
+    End Sub
+
+    <Fact>
+    Public Sub ChangeEvalCountsTheChangeAndQueuesCommandOne()
+        Dim _Extension As New FolderIconProMnu
+        _Extension.ShowMenu({_Folder})
+        Assert.Equal({_Folder & "|1|42"}, Queued(Sub() _Extension.ChangeEval(New ToolStripMenuItem With {.Tag = 42}, EventArgs.Empty)))
+        _Extension.ChangeEval(New ToolStripMenuItem With {.Tag = 42}, EventArgs.Empty)
+        Assert.Contains("Changes=2", File.ReadAllText(Path.Combine(_ExtDir, "Settings.ini")))
     End Sub
 
 End Class
