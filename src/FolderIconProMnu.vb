@@ -379,8 +379,8 @@ Public Class FolderIconProMnu
                 FileIO.FileSystem.CopyFile(_IconTemp, _IconPublic)
 
                 FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\desktop.ini").Attributes = IO.FileAttributes.Normal
-                FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\desktop.ini").Attributes = FileIO.FileSystem.GetFileInfo(_SelectedPath & "\desktop.ini").Attributes Or IO.FileAttributes.Hidden
-                FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\desktop.ini").Attributes = FileIO.FileSystem.GetFileInfo(_SelectedPath & "\desktop.ini").Attributes Or IO.FileAttributes.System
+                FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\desktop.ini").Attributes = FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\desktop.ini").Attributes Or IO.FileAttributes.Hidden
+                FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\desktop.ini").Attributes = FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\desktop.ini").Attributes Or IO.FileAttributes.System
                 FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\Icon{" & _Rnd & "}.ico").Attributes = IO.FileAttributes.Hidden
 
                 mduCodes.RemoveTheIcon(mduCodes.Settings.TempDirectory)
@@ -388,8 +388,8 @@ Public Class FolderIconProMnu
                 FileIO.FileSystem.CopyFile(_IconTemp, _IconPublic)
 
                 FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\desktop.ini").Attributes = IO.FileAttributes.Normal
-                FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\desktop.ini").Attributes = FileIO.FileSystem.GetFileInfo(_SelectedPath & "\desktop.ini").Attributes Or IO.FileAttributes.Hidden
-                FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\desktop.ini").Attributes = FileIO.FileSystem.GetFileInfo(_SelectedPath & "\desktop.ini").Attributes Or IO.FileAttributes.System
+                FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\desktop.ini").Attributes = FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\desktop.ini").Attributes Or IO.FileAttributes.Hidden
+                FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\desktop.ini").Attributes = FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\desktop.ini").Attributes Or IO.FileAttributes.System
                 FileIO.FileSystem.GetFileInfo(mduCodes.Settings.TempDirectory & "\Icon{" & _Rnd & "}.ico").Attributes = IO.FileAttributes.Hidden
 
                 ' Refresh.bat runs hidden twice: once before and once after the folder's own

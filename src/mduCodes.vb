@@ -68,9 +68,9 @@ Module mduCodes
         Try
             Try
                 If FileIO.FileSystem.FileExists(_SelectedPath & "\desktop.ini") Then
-                    ' A String passed to Split here becomes its first character, CR. So every line
-                    ' after the first starts with LF, and the Trim calls are what absorb it.
-                    Dim _lns() As String = FileIO.FileSystem.ReadAllText(_SelectedPath & "\desktop.ini").Split(vbNewLine)
+                    ' Split at LF, so that CRLF and LF files alike give their lines. A CRLF line keeps
+                    ' its CR, and the Trim calls are what absorb it.
+                    Dim _lns() As String = FileIO.FileSystem.ReadAllText(_SelectedPath & "\desktop.ini").Split(ControlChars.Lf)
                     For X As Integer = 0 To _lns.Length - 1
                         If _lns(X).Trim.StartsWith("IconResource=") Then
                             Dim _IconKey As String = _lns(X).Replace("IconResource=", "")
@@ -78,10 +78,10 @@ Module mduCodes
                             ' after the comma is the icon index.
                             Dim _IconPath() As String = _IconKey.Split(",")
                             ' Only icon files that resolve inside the selected folder are deleted.
-                            ' The trailing backslash stops "C:\Foo" from matching
-                            ' "C:\FooBar\a.ico". "Icon{1-2}.ico" is deleted, while "..\a.ico" or
-                            ' "C:\Windows\a.ico" is skipped.
-                            Dim _BaseFolder As String = Path.GetFullPath(_SelectedPath).TrimEnd("\"c) & "\"
+                            ' The trailing separator, the one that GetFullPath gives, stops "C:\Foo"
+                            ' from matching "C:\FooBar\a.ico". "Icon{1-2}.ico" is deleted, while
+                            ' "..\a.ico" or "C:\Windows\a.ico" is skipped.
+                            Dim _BaseFolder As String = Path.GetFullPath(_SelectedPath).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
                             Dim _IconFull As String = Path.GetFullPath(_SelectedPath & "\" & _IconPath(0).Trim)
                             If _IconFull.StartsWith(_BaseFolder, StringComparison.OrdinalIgnoreCase) Then
                                 FileIO.FileSystem.DeleteFile(_IconFull, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
