@@ -41,6 +41,11 @@ Public Class FolderIconProMnuTests
         Return Path.Combine(_Folder, "Icons.db")
     End Function
 
+    ' Writes Settings.ini's [Settings] with these lines.
+    Private Sub Settings(ByVal ParamArray _Lines As String())
+        File.WriteAllLines(Path.Combine(_ExtDir, "Settings.ini"), {"[Settings]"}.Concat(_Lines))
+    End Sub
+
     Private Function Texts(ByVal _Items As ToolStripItemCollection) As String()
         Return _Items.Cast(Of ToolStripItem).Select(Function(i) i.Text).ToArray
     End Function
@@ -90,9 +95,12 @@ Public Class FolderIconProMnuTests
         Assert.Equal({"Contoso Folder Icon Tools", "Quick Icon Change", "Remove Icon", "", "Change Folder Background", "Remove Folder Background", ""}, Texts(_Menu.DropDownItems))
         Assert.Equal("Contoso Folder Icon Settings", Texts(CType(_Menu.DropDownItems(0), ToolStripMenuItem).DropDownItems).Last)
 
-        File.WriteAllText(Path.Combine(_ExtDir, "Settings.ini"), "[Settings]" & vbCrLf & "Language=Persian (fa-IR)" & vbCrLf)
+        Settings("Language=Persian (fa-IR)")
         _Menu = MainMenu()
         Assert.Equal({"ابزار فولدر آیکون", "تغییر سریع آیکون", "حذف آیکون سفارشی", "", "تغییر پس زمینه پوشه", "حذف تصویر پس زمینه", ""}, Texts(_Menu.DropDownItems))
+        ' Without the key, the language is English.
+        Settings()
+        Assert.Equal("Contoso Folder Icon Tools", MainMenu().DropDownItems(0).Text)
     End Sub
 
     <Fact>
@@ -133,7 +141,7 @@ Public Class FolderIconProMnuTests
     Public Sub ChangeWritesTheIconIntoTheFolder()
         Dim _Staging As String = Path.Combine(_Folder, "Staging")
         Dim _Target As String = Directory.CreateDirectory(Path.Combine(_Folder, "Target")).FullName
-        File.WriteAllText(Path.Combine(_ExtDir, "Settings.ini"), "[Settings]" & vbCrLf & "IconPath=" & IconDatabase() & vbCrLf & "TempDirectory=" & _Staging & vbCrLf)
+        Settings("IconPath=" & IconDatabase(), "TempDirectory=" & _Staging)
         Dim _Extension As New FolderIconProMnu
         _Extension.ShowMenu({_Target})
         Assert.Empty(Queued(Sub() _Extension.Change(New ToolStripMenuItem With {.Tag = 1}, EventArgs.Empty)))
@@ -146,7 +154,7 @@ Public Class FolderIconProMnuTests
 
     <Fact>
     Public Sub ChangeWithAnUnknownIconFallsBackToTheCompanionApp()
-        File.WriteAllText(Path.Combine(_ExtDir, "Settings.ini"), "[Settings]" & vbCrLf & "IconPath=" & IconDatabase() & vbCrLf)
+        Settings("IconPath=" & IconDatabase())
         Dim _Extension As New FolderIconProMnu
         _Extension.ShowMenu({_Folder})
         Assert.Equal({_Folder & "|1|99"}, Queued(Sub() _Extension.Change(New ToolStripMenuItem With {.Tag = 99}, EventArgs.Empty)))
@@ -156,13 +164,13 @@ Public Class FolderIconProMnuTests
     <Fact>
     Public Sub RemoveIconTakesOnlyTheIconInsideTheFolderAndDesktopIni()
         Dim _Outside As String = Path.Combine(Path.GetDirectoryName(_Folder), Path.GetRandomFileName())
-        For Each _Line In {"IconResource=Icon{1-2}.ico,0" & vbCrLf, "IconResource=Icon{1-2}.ico,0" & vbLf, "IconResource=..\" & Path.GetFileName(_Outside) & ",0" & vbLf}
+        For Each _Case In {(vbCrLf, "Icon{1-2}.ico"), (vbLf, "Icon{1-2}.ico"), (vbLf, "..\" & Path.GetFileName(_Outside))}
             File.WriteAllBytes(Path.Combine(_Folder, "Icon{1-2}.ico"), {0})
             File.WriteAllBytes(_Outside, {0})
-            File.WriteAllText(Path.Combine(_Folder, "desktop.ini"), "[.ShellClassInfo]" & _Line.Last & _Line)
+            File.WriteAllText(Path.Combine(_Folder, "desktop.ini"), "[.ShellClassInfo]" & _Case.Item1 & "IconResource=" & _Case.Item2 & ",0" & _Case.Item1)
             Click(Function(x) x.MainMenu.DropDownItems(2))
             Assert.False(File.Exists(Path.Combine(_Folder, "desktop.ini")))
-            Assert.Equal(_Line.Contains(".."), File.Exists(Path.Combine(_Folder, "Icon{1-2}.ico")))
+            Assert.Equal(_Case.Item2.StartsWith(".."), File.Exists(Path.Combine(_Folder, "Icon{1-2}.ico")))
             Assert.True(File.Exists(_Outside))
         Next
         File.Delete(_Outside)
@@ -191,9 +199,12 @@ Public Class FolderIconProMnuTests
 
     <Fact>
     Public Sub GetIconAndGetImageGiveTheIcon()
-        File.WriteAllText(Path.Combine(_ExtDir, "Settings.ini"), "[Settings]" & vbCrLf & "IconPath=" & IconDatabase() & vbCrLf)
+        ' Without IconPath, the database is Icons.db in the extension's folder.
+        File.Copy(IconDatabase(), Path.Combine(_ExtDir, "Icons.db"), True)
+        Settings()
         Dim _Extension As New FolderIconProMnu
         Dim _Bytes As Byte() = _Extension._GetIcon(1)
+        File.Delete(Path.Combine(_ExtDir, "Icons.db"))
         Assert.Equal(File.ReadAllBytes(Path.Combine(_ExtDir, "Icon.ico")), _Bytes)
         Assert.Equal(New Size(16, 16), _Extension._GetImage(_Bytes).Size)
     End Sub
