@@ -64,27 +64,50 @@ static const char *key_value(const char *s, const char *e, const char *key)
     return eq + 1;
 }
 
+/* Looks for the key in the first section of that name. Returns the start of the key's line, or NULL,
+   with *end at the end of that line less its CR. *found tells whether the section is there, and *at
+   is where a new key goes: after the section's last line that is not blank, else the end of the file. */
+static const char *find_key(const char *data, size_t length, const char *section, const char *key,
+                            const char **end, int *found, const char **at)
+{
+    const char *s, *e, *c;
+    int in_section = 0;
+
+    *found = 0;
+    *at = data + length;
+    for (s = data; s < data + length; s = e + 1) {
+        e = memchr(s, '\n', data + length - s);
+        if (!e)
+            e = data + length;
+        for (c = s; c < e && blank(*c); c++)
+            ;
+        if (!*found && is_section(s, e, section)) {
+            in_section = *found = 1;
+        } else if (c < e && *c == '[') {
+            in_section = 0;
+            continue;
+        } else if (in_section && key_value(s, e, key)) {
+            *end = e > s && e[-1] == '\r' ? e - 1 : e;
+            return s;
+        }
+        if (in_section && c < e)
+            *at = e < data + length ? e + 1 : e;
+    }
+    return NULL;
+}
+
 unsigned int GetPrivateProfileStringA(const char *section, const char *key, const char *fallback,
                                       char *buffer, unsigned int size, const char *file)
 {
     char *path, *data;
     size_t length, n;
-    const char *s, *e, *value = NULL, *end = NULL;
-    int in_section = 0;
+    const char *line, *value, *end, *at;
+    int found;
 
     data = read_file(file, &path, &length);
-    for (s = data; s < data + length && !value; s = e + 1) {
-        e = memchr(s, '\n', data + length - s);
-        if (!e)
-            e = data + length;
-        if (is_section(s, e, section))
-            in_section = 1;
-        else if (e > s && *s == '[')
-            in_section = 0;
-        else if (in_section && (value = key_value(s, e, key)) != NULL)
-            end = e;
-    }
-    if (value) {
+    line = find_key(data, length, section, key, &end, &found, &at);
+    if (line) {
+        value = key_value(line, end, key);
         while (value < end && blank(*value))
             value++;
         while (end > value && blank(end[-1]))
@@ -108,41 +131,22 @@ unsigned int GetPrivateProfileStringA(const char *section, const char *key, cons
 int WritePrivateProfileStringA(const char *section, const char *key, const char *value, const char *file)
 {
     char *path, *data;
-    const char *eol, *s, *e, *c, *at, *key_to = NULL;
+    const char *eol, *line, *end, *at;
     size_t length;
-    int in_section = 0, found = 0;
+    int found;
     FILE *f;
 
     data = read_file(file, &path, &length);
     eol = strstr(data, "\r\n") || !strchr(data, '\n') ? "\r\n" : "\n";
-    at = data + length;
-    for (s = data; s < data + length && !key_to; s = e + 1) {
-        e = memchr(s, '\n', data + length - s);
-        if (!e)
-            e = data + length;
-        for (c = s; c < e && blank(*c); c++)
-            ;
-        if (!found && is_section(s, e, section)) {
-            in_section = found = 1;
-        } else if (c < e && *c == '[') {
-            in_section = 0;
-            continue;
-        } else if (in_section && key_value(s, e, key)) {
-            at = s;
-            key_to = e > s && e[-1] == '\r' ? e - 1 : e;
-            continue;
-        }
-        /* A new key goes after the section's last line that is not blank. */
-        if (in_section && c < e)
-            at = e < data + length ? e + 1 : e;
-    }
+    line = find_key(data, length, section, key, &end, &found, &at);
     f = fopen(path, "wb");
     if (f) {
-        fwrite(data, 1, at - data, f);
-        if (key_to) {
+        if (line) {
+            fwrite(data, 1, line - data, f);
             fprintf(f, "%s=%s", key, value);
-            at = key_to;
+            at = end;
         } else {
+            fwrite(data, 1, at - data, f);
             if (at > data && at[-1] != '\n')
                 fputs(eol, f);
             if (!found)
