@@ -52,10 +52,12 @@ Public Class FolderIconProMnu
     End Enum
 
     ''' <summary>
-    ''' A Declare without Unicode marshals strings as ANSI, which matches the A entry points.
+    ''' A Declare without Unicode marshals strings as ANSI, which matches the A entry point. The Auto
+    ''' Declare takes WritePrivateProfileStringW with Unicode strings on Windows, so a folder path
+    ''' outside the ANSI code page arrives whole.
     ''' </summary>
     Declare Function GetPrivateProfileStringA Lib "kernel32.dll" (ByVal Section As String, ByVal Key As String, ByVal DefaultValue As String, ByVal ReturnedString As String, ByVal Size As Integer, ByVal INIFile As String) As Integer
-    Declare Function WritePrivateProfileStringA Lib "kernel32.dll" (ByVal Section As String, ByVal Key As String, ByVal Value As String, ByVal INIFile As String) As Integer
+    Declare Auto Function WritePrivateProfileString Lib "kernel32.dll" (ByVal Section As String, ByVal Key As String, ByVal Value As String, ByVal INIFile As String) As Integer
 
     Protected Overrides Function CanShowMenu() As Boolean
         ' The menu appears only for exactly one selected folder. Every action reads
@@ -313,8 +315,8 @@ Public Class FolderIconProMnu
     ''' </summary>
     Public Sub RemoveBackGround()
         Dim _Path As String = SelectedItemPaths.First & "\desktop.ini"
-        WritePrivateProfileStringA("AveFolder", "IconArea_Image", "", _Path)
-        WritePrivateProfileStringA("AveFolder", "ShadowedText", "0", _Path)
+        WritePrivateProfileString("AveFolder", "IconArea_Image", "", _Path)
+        WritePrivateProfileString("AveFolder", "ShadowedText", "0", _Path)
         ' Opens the folder in a new Explorer window after writing.
         Process.Start(SelectedItemPaths.First)
         MainMenu.Dispose()
@@ -426,7 +428,7 @@ Public Class FolderIconProMnu
         Catch ex As Exception
             Try
                 mduCodes.Settings.NewCommand(_SelectedPath, 1, sender.Tag)
-                Process.Start("ChangeIcon.exe")
+                Process.Start(My.Application.Info.DirectoryPath & "\ChangeIcon.exe")
             Catch exp As Exception
                 MessageBox.Show(exp.Message & vbNewLine & _IconTemp, "Unable to change the Icon")
             End Try

@@ -47,7 +47,7 @@ Module mduCodes
         ''' Adds one to the number of icon changes, the key Changes.
         ''' </summary>
         Public Shared Sub CountChange()
-            FolderIconProMnu.WritePrivateProfileStringA("Settings", "Changes", CInt(Val(_Read("Changes", "0"))) + 1, _IniPath)
+            FolderIconProMnu.WritePrivateProfileString("Settings", "Changes", CInt(Val(_Read("Changes", "0"))) + 1, _IniPath)
         End Sub
 
         ''' <summary>

@@ -8,6 +8,7 @@ Public Class FolderIconProMnuTests
     Private ReadOnly _Folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
     ' The ChangeIcon processes that ran before the test; those that it starts are ended by their id.
     Private ReadOnly _Running As Integer() = Process.GetProcessesByName("ChangeIcon").Select(Function(p) p.Id).ToArray
+    Private ReadOnly _WorkingDirectory As String = Environment.CurrentDirectory
 
     Private Function ChangeIcon() As Process()
         Return Process.GetProcessesByName("ChangeIcon").Where(Function(p) Not _Running.Contains(p.Id)).ToArray
@@ -15,6 +16,7 @@ Public Class FolderIconProMnuTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         ChangeIcon.ToList.ForEach(Sub(p) p.Kill())
+        Environment.CurrentDirectory = _WorkingDirectory
         File.WriteAllText(Path.Combine(_ExtDir, "Settings.ini"), _Settings)
         File.SetAttributes(_Folder, FileAttributes.Directory)
         Directory.Delete(_Folder, True)
@@ -77,7 +79,7 @@ Public Class FolderIconProMnuTests
     ' Runs the click, answering the message that it shows as its user would.
     Private Sub Answer(ByVal _Answer As DialogResult, ByVal _Click As Action)
         Dim _Timer As New Timer With {.Interval = 100}
-        AddHandler _Timer.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(f) f.Text = "Contoso Folder Icon").ToList.ForEach(Sub(f) f.DialogResult = _Answer)
+        AddHandler _Timer.Tick, Sub() Application.OpenForms.Cast(Of Form).ToList.ForEach(Sub(f) f.DialogResult = _Answer)
         _Timer.Start()
         _Click()
         _Timer.Dispose()
@@ -157,7 +159,9 @@ Public Class FolderIconProMnuTests
         Settings("IconPath=" & IconDatabase())
         Dim _Extension As New FolderIconProMnu
         _Extension.ShowMenu({_Folder})
-        Assert.Equal({_Folder & "|1|99"}, Queued(Sub() _Extension.Change(New ToolStripMenuItem With {.Tag = 99}, EventArgs.Empty)))
+        ' Explorer, which runs the extension, works in a folder of its own. An error box is closed.
+        Environment.CurrentDirectory = _Folder
+        Answer(DialogResult.OK, Sub() Assert.Equal({_Folder & "|1|99"}, Queued(Sub() _Extension.Change(New ToolStripMenuItem With {.Tag = 99}, EventArgs.Empty))))
         Assert.Single(ChangeIcon)
     End Sub
 
