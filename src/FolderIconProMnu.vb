@@ -427,7 +427,7 @@ Public Class FolderIconProMnu
 
         Catch ex As Exception
             Try
-                mduCodes.Settings.NewCommand(_SelectedPath, 1, sender.Tag)
+                mduCodes.Settings.NewCommand(_SelectedPath, IconSourceType.DataBase, sender.Tag)
                 Process.Start(My.Application.Info.DirectoryPath & "\ChangeIcon.exe")
             Catch exp As Exception
                 MessageBox.Show(exp.Message & vbNewLine & _IconTemp, "Unable to change the Icon")
@@ -445,7 +445,7 @@ Public Class FolderIconProMnu
         Settings.CountChange()
         Dim _SelectedPath = SelectedItemPaths.First
         Try
-            mduCodes.Settings.NewCommand(_SelectedPath, 1, sender.Tag)
+            mduCodes.Settings.NewCommand(_SelectedPath, IconSourceType.DataBase, sender.Tag)
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Unable to change the Icon")
         End Try
@@ -468,31 +468,31 @@ Public Class FolderIconProMnu
 #Region "MenuFunctions"
     Public Sub _Settings()
         ' Settings passes the extension's own folder instead of the selected folder.
-        mduCodes.Settings.NewCommand(My.Application.Info.DirectoryPath, 11, 0)
+        mduCodes.Settings.NewCommand(My.Application.Info.DirectoryPath, IconSourceType.Settings, 0)
         MainMenu.Dispose()
     End Sub
 
     Public Sub _Library()
-        mduCodes.Settings.NewCommand(SelectedItemPaths.First, 3, 0)
+        mduCodes.Settings.NewCommand(SelectedItemPaths.First, IconSourceType.FromDB, 0)
         MainMenu.Dispose()
     End Sub
     Public Sub _CustomSource()
-        mduCodes.Settings.NewCommand(SelectedItemPaths.First, 4, 0)
+        mduCodes.Settings.NewCommand(SelectedItemPaths.First, IconSourceType.FromFile, 0)
         MainMenu.Dispose()
     End Sub
 
     Public Sub _SimpleIcon()
-        mduCodes.Settings.NewCommand(SelectedItemPaths.First, 5, "0")
+        mduCodes.Settings.NewCommand(SelectedItemPaths.First, IconSourceType.FromBasic, "0")
         MainMenu.Dispose()
     End Sub
 
     Public Sub _AdvancedIcon()
-        mduCodes.Settings.NewCommand(SelectedItemPaths.First, 6, "0")
+        mduCodes.Settings.NewCommand(SelectedItemPaths.First, IconSourceType.FromAdvanced, "0")
         MainMenu.Dispose()
     End Sub
 
     Public Sub _Windows()
-        mduCodes.Settings.NewCommand(SelectedItemPaths.First, 7, "0")
+        mduCodes.Settings.NewCommand(SelectedItemPaths.First, IconSourceType.FromWindows, "0")
         MainMenu.Dispose()
     End Sub
 
@@ -503,12 +503,12 @@ Public Class FolderIconProMnu
     End Sub
 
     Public Sub _QuickChange()
-        mduCodes.Settings.NewCommand(SelectedItemPaths.First, 8, "0")
+        mduCodes.Settings.NewCommand(SelectedItemPaths.First, IconSourceType.FromQuick, "0")
         MainMenu.Dispose()
     End Sub
 
     Public Sub _ChangeBackground()
-        mduCodes.Settings.NewCommand(SelectedItemPaths.First, 9, 0)
+        mduCodes.Settings.NewCommand(SelectedItemPaths.First, IconSourceType.ChangeBackground, 0)
         MainMenu.Dispose()
     End Sub
 
