@@ -193,7 +193,7 @@ Public Class FolderIconProMnu
 
     Public Sub DropDownOpener()
         Try
-            Dim Quick As ToolStripMenuItem
+            Dim Remove As ToolStripMenuItem
             ' Items are appended to MainMenu, not replaced, so each call adds another full set of
             ' entries.
             If menu Is Nothing Then
@@ -231,21 +231,21 @@ Public Class FolderIconProMnu
 
             If Settings.Language.Contains("English") Then
                 MainMenu.DropDownItems.Add("Quick Icon Change", My.Resources.Metamorphose_16px, AddressOf _QuickChange)
-                Quick = New ToolStripMenuItem
-                Quick.Text = "Remove Icon"
-                Quick.Image = My.Resources.Delete_16px
-                With Quick
+                Remove = New ToolStripMenuItem
+                Remove.Text = "Remove Icon"
+                Remove.Image = My.Resources.Delete_16px
+                With Remove
                     AddHandler .Click, AddressOf RemoveIcon
-                    MainMenu.DropDownItems.Add(Quick)
+                    MainMenu.DropDownItems.Add(Remove)
                 End With
             Else
                 MainMenu.DropDownItems.Add("تغییر سریع آیکون", My.Resources.Metamorphose_16px, AddressOf _QuickChange)
-                Quick = New ToolStripMenuItem
-                Quick.Text = "حذف آیکون سفارشی"
-                Quick.Image = My.Resources.Delete_16px
-                With Quick
+                Remove = New ToolStripMenuItem
+                Remove.Text = "حذف آیکون سفارشی"
+                Remove.Image = My.Resources.Delete_16px
+                With Remove
                     AddHandler .Click, AddressOf RemoveIcon
-                    MainMenu.DropDownItems.Add(Quick)
+                    MainMenu.DropDownItems.Add(Remove)
                 End With
             End If
 
@@ -396,10 +396,10 @@ Public Class FolderIconProMnu
 
                 ' Refresh.bat runs hidden twice: once before and once after the folder's own
                 ' desktop.ini and icon are written.
-                Dim _pName As Process = New Process()
-                _pName.StartInfo.FileName = My.Application.Info.DirectoryPath & "\Refresh.bat"
-                _pName.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                _pName.Start()
+                Dim _Refresh As Process = New Process()
+                _Refresh.StartInfo.FileName = My.Application.Info.DirectoryPath & "\Refresh.bat"
+                _Refresh.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                _Refresh.Start()
                 FileIO.FileSystem.CopyFile(My.Computer.FileSystem.SpecialDirectories.Temp & "\desktop.txt", _Inipath)
                 FileIO.FileSystem.CopyFile(_IconTemp, _IconPath)
                 FileIO.FileSystem.GetFileInfo(_SelectedPath & "\desktop.ini").Attributes = IO.FileAttributes.Normal
@@ -407,7 +407,7 @@ Public Class FolderIconProMnu
                 FileIO.FileSystem.GetFileInfo(_SelectedPath & "\desktop.ini").Attributes = FileIO.FileSystem.GetFileInfo(_SelectedPath & "\desktop.ini").Attributes Or IO.FileAttributes.System
 
                 FileIO.FileSystem.GetFileInfo(_SelectedPath & "\Icon{" & _Rnd & "}.ico").Attributes = IO.FileAttributes.Hidden
-                _pName.Start()
+                _Refresh.Start()
                 ' The temp icon is removed only on success. An exception earlier leaves it in the
                 ' Temp folder.
                 FileIO.FileSystem.DeleteFile(_IconTemp, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
