@@ -298,8 +298,7 @@ Public Class FolderIconProMnu
     End Function
 
     Private Sub RemoveIcon(ByVal sender As Object, ByVal e As EventArgs)
-        Dim _SelectedPath = SelectedItemPaths.First
-        mduCodes.RemoveTheIcon(_SelectedPath)
+        mduCodes.RemoveTheIcon(SelectedItemPaths.First)
 
         ' SHCNE_ASSOCCHANGED makes the shell redraw icons, so the removed icon disappears without
         ' a manual refresh.
